@@ -176,6 +176,7 @@ namespace Lordalix.Config
                 // The first registered item listing the name wins when several share it.
                 if (Item.ParameterNameList.Contains(ParameterName))
                 {
+                    Item.ActualParameterName = ParameterName;
                     string value = arg.Substring(arg.IndexOf('=') + 1).Trim();
                     if (value.Length > 0)
                     {

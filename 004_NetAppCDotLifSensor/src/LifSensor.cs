@@ -26,18 +26,18 @@ namespace NetAppCDotLifSensor {
 			Dictionary<string, string> ifCounters = _server.GetLifCounter(uuid);
 
 			// Traffic
-			prtg.Results.Add(new Result(channel: 0, value: Utils.GetAs<long>(ifCounters, "sent_data")) { Mode = ModeType.Counter});
-			// Counter mode makes each channel report the change between readings rather than the
+			prtg.Results.Add(new Result(channelId: 0, value: Utils.GetAs<long>(ifCounters, "sent_data")) { Mode = ModeType.Difference});
+			// Difference mode makes each channel report the change between readings rather than the
 			// raw total.
-			prtg.Results.Add(new Result(channel: 1, value: Utils.GetAs<long>(ifCounters, "recv_data")) { Mode = ModeType.Counter});
+			prtg.Results.Add(new Result(channelId: 1, value: Utils.GetAs<long>(ifCounters, "recv_data")) { Mode = ModeType.Difference});
 
 			// Packets
-			prtg.Results.Add(new Result(channel: 2, value: Utils.GetAs<long>(ifCounters, "sent_packet")) { Mode = ModeType.Counter});
-			prtg.Results.Add(new Result(channel: 3, value: Utils.GetAs<long>(ifCounters, "recv_packet")) { Mode = ModeType.Counter});
+			prtg.Results.Add(new Result(channelId: 2, value: Utils.GetAs<long>(ifCounters, "sent_packet")) { Mode = ModeType.Difference});
+			prtg.Results.Add(new Result(channelId: 3, value: Utils.GetAs<long>(ifCounters, "recv_packet")) { Mode = ModeType.Difference});
 
 			// Error
-			prtg.Results.Add(new Result(channel: 4, value: Utils.GetAs<long>(ifCounters, "sent_errors")) { Mode = ModeType.Counter});
-			prtg.Results.Add(new Result(channel: 5, value: Utils.GetAs<long>(ifCounters, "recv_errors")) { Mode = ModeType.Counter});
+			prtg.Results.Add(new Result(channelId: 4, value: Utils.GetAs<long>(ifCounters, "sent_errors")) { Mode = ModeType.Difference});
+			prtg.Results.Add(new Result(channelId: 5, value: Utils.GetAs<long>(ifCounters, "recv_errors")) { Mode = ModeType.Difference});
 
 			// The counter set supplies the instance name used to look up the interface details, so
 			// the counters must be read before this call.

@@ -555,6 +555,8 @@ namespace Lordalix.Xml
     /// <param name="xw">XmlWriter to write to. Must not be <code>null</code>.</param>
     public void Print(XmlWriter xw)
     {
+      Validate();
+
       // The fixed en-US culture keeps "." as the decimal separator whatever the machine culture
       // is. For example, 1.5 is written as "1.5", not "1,5".
       IFormatProvider en = new CultureInfo("en-US");
