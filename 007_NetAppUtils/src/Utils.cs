@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
-using System.Linq;
 using Lordalix.Config;
 using Lordalix.Logging;
 
@@ -50,17 +49,23 @@ namespace NetAppUtils
 
         public static T GetAs<T>(Dictionary<string, string> data, string key)
         {
-            return GetAs<T>(data.ToDictionary(entry => entry.Key, entry => (object)entry.Value), key);
+            string value;
+            return As<T>(data.TryGetValue(key, out value), value, key);
+        }
+
+        public static T GetAs<T>(Dictionary<string, object> data, string key)
+        {
+            object value;
+            return As<T>(data.TryGetValue(key, out value), value, key);
         }
 
         /// <summary>
         /// Converts the value to T, so "42" reads as a long and "true" as a bool. A missing key
         /// throws with the key named.
         /// </summary>
-        public static T GetAs<T>(Dictionary<string, object> data, string key)
+        private static T As<T>(bool found, object value, string key)
         {
-            object value;
-            if (!data.TryGetValue(key, out value))
+            if (!found)
             {
                 throw new KeyNotFoundException(string.Format("The value {0} is missing.", key));
             }

@@ -120,7 +120,7 @@ namespace Sensors.Tests
             var data = new Dictionary<string, string> { ["rx_bytes"] = "1234", ["is-home"] = "true" };
 
             Assert.Equal(1234L, Utils.GetAs<long>(data, "rx_bytes"));
-            Assert.True(Utils.GetAs<bool>(new Dictionary<string, object>(data.ToDictionary(e => e.Key, e => (object)e.Value)), "is-home"));
+            Assert.True(Utils.GetAs<bool>(data.ToDictionary(entry => entry.Key, entry => (object)entry.Value), "is-home"));
             Assert.Equal("The value tx_bytes is missing.", Assert.Throws<KeyNotFoundException>(() => Utils.GetAs<long>(data, "tx_bytes")).Message);
         }
     }
