@@ -99,6 +99,7 @@ Friend Module ProbeProgram
         Dim DCList As New List(Of String)
 
         Dim objs As ManagementObjectCollection = GetWmiObjects(g.bp(1462940838), g.bp(1462941053))
+        If objs Is Nothing Then Throw New Exception(String.Format(g.bp(1462940008), DefaultContext))
 
         'Parse Data from Management Object
         'Loop through all DCs and extract results from them
@@ -225,7 +226,9 @@ Friend Module ProbeProgram
         End Try
 
         DebugOut.AppendLine(g.bp(1462939967), True)
-        Dim DCCount As Integer = GetWmiObjects(g.bp(1462940838), g.bp(1462939930)).Count
+        Dim DCObjs As ManagementObjectCollection = GetWmiObjects(g.bp(1462940838), g.bp(1462939930))
+        If DCObjs Is Nothing Then Throw New Exception(String.Format(g.bp(1462940008), DefaultContext))
+        Dim DCCount As Integer = DCObjs.Count
         DebugOut.AppendLine(g.bp(1462940147), True)
 
         'Parse Data from Management Object
