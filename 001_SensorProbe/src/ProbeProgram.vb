@@ -141,7 +141,7 @@ Friend Module ProbeProgram
             ' 10 second timeout. A second failure propagates to the caller.
             mScope = New ManagementScope(g.bp(1462940948) + DefaultContext + TargetClass)
             mScope.Connect()
-        Catch ex3 As TimeoutException
+        Catch ex As TimeoutException
             Throw New Exception(String.Format(g.bp(1462940943), Query))
         End Try
 
@@ -235,8 +235,6 @@ Friend Module ProbeProgram
         Dim ServerList As New List(Of String)
         'Loop through all DCs and extract results from them
         For Each MOItem As ManagementObject In objs
-            'Load the Management object into a Management data holder object
-            Dim collection As PropertyDataCollection.PropertyDataEnumerator = MOItem.Properties.GetEnumerator
             ' Channel values come from the first object only; later objects add only their server
             ' names.
             If ServerList.Count = 0 Then
