@@ -46,7 +46,7 @@ namespace NetAppCDotNicSensor
                     health = status.Equals("healthy") ? 1 : 2;
                 }
 
-                prtg.AddResult(5, (long)health);
+                prtg.AddResult(5, health);
             }
                 
             return prtg;

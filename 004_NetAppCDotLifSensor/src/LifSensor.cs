@@ -45,8 +45,7 @@ namespace NetAppCDotLifSensor {
 			bool is_home = Utils.GetAs<bool>(nic, "is-home");
 			// is-home maps to 1 when the interface is on its home port and 2 otherwise, so 0 never
 			// appears on channel 6.
-			long value = is_home ? 1 : 2;
-			prtg.AddResult(6, value);
+			prtg.AddResult(6, is_home ? 1 : 2);
 
 			prtg.Text = $"OK - Current port: {ifCounters["current_port"]}";
 

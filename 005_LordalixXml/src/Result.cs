@@ -710,7 +710,7 @@ namespace Lordalix.Xml
       if (ChannelId != null)
       {
         xw.WriteStartElement("channelid");
-        xw.WriteString((ChannelId).ToString());
+        xw.WriteString(ChannelId.ToString());
         xw.WriteEndElement();
       }
 
